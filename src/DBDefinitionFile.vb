@@ -1,4 +1,4 @@
-Imports Atus.Core
+﻿Imports Atus.Core
 Imports Atus.Core.Extensions
 Imports System.ComponentModel
 Imports System.IO
@@ -306,7 +306,7 @@ Public Class DBDefinitionFile
     ''' Gibt die Versionen zurück
     ''' </summary>
     ''' <returns>Gibt die Versionen als <see cref="DBVersions"/> zurück</returns>
-    <XmlElement(GetType(DBVersions)), Browsable(True), [ReadOnly](False)> _
+    <XmlIgnore(), Browsable(True), [ReadOnly](False)> _
     <ExportTo(ExportTo.None)> _
     <SRCategory(GetType(ResMngr), "CategoryGeneral")> _
 <SRDisplayName(GetType(DBDefinitionFile), "VersionsDisplayName"),
@@ -321,6 +321,22 @@ Public Class DBDefinitionFile
             End If
             Return Me.GetRelObject(Of DBVersions)(NameOf(Versions))
         End Get
+    End Property
+
+    ''' <summary>
+    ''' Writes the versions to XML as Versions with one DBVersion element each. The default indexer of
+    ''' DBVersions looks up by number, so XmlSerializer cannot write that list itself.
+    ''' </summary>
+    <XmlArray(NameOf(Versions)), XmlArrayItem(GetType(DBVersion)), Browsable(False)>
+    Public Property VersionsSerialized As DBVersion()
+        Get
+            Return Me.Versions.ToArray()
+        End Get
+        Set(value As DBVersion())
+            For Each ver As DBVersion In value
+                Me.Versions.Add(ver)
+            Next
+        End Set
     End Property
 
     ''' <summary>

@@ -1,0 +1,2 @@
+' The library keeps its switches in shared state, so the tests run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
