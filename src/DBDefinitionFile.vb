@@ -315,8 +315,8 @@ Public Class DBDefinitionFile
         Get
             If Me.GetRelObject(Of DBVersions)(NameOf(Versions)) Is Nothing Then
                 Me.SetRelObject(NameOf(Versions), New DBVersions(Me))
-                ' The ListChanged handler is attached only when the list is created in this
-                ' getter. A list placed with SetRelObject elsewhere gets no handler from here.
+                ' The ListChanged handler is attached here when the list is created, and by
+                ' OpenXml to the loaded list that it puts in place.
                 AddHandler Me.GetRelObject(Of DBVersions)(NameOf(Versions)).ListChanged, AddressOf Versions_ListChanged
             End If
             Return Me.GetRelObject(Of DBVersions)(NameOf(Versions))
@@ -616,6 +616,7 @@ Public Class DBDefinitionFile
                 Me.Product = dbDefFile.Product
                 Me.EditedBy = dbDefFile.EditedBy
                 Me.Modified = dbDefFile.Modified
+                Me.ReferencePath = dbDefFile.ReferencePath
 
                 ' Gruppierungen übernehmen
                 Me.SetRelObject(NameOf(Groups), dbDefFile.Groups)
@@ -624,6 +625,7 @@ Public Class DBDefinitionFile
                 Me.Groups.SetDBDefinition(Me)
                 ' Versionsnummern übernehmen
                 Me.SetRelObject(NameOf(Versions), dbDefFile.Versions)
+                AddHandler Me.Versions.ListChanged, AddressOf Versions_ListChanged
                 Me.Versions.SetDBDefinition(Me)
                 ' Beziehungen übernehmen
                 Me.SetRelObject(NameOf(Relations), dbDefFile.Relations)

@@ -40,7 +40,7 @@ Friend Module TestFiles
     ''' </summary>
     Friend Function NewSavedFile(Optional ByRef fileName As String = Nothing) As DBDefinitionFile
         Dim file As New DBDefinitionFile()
-        fileName = Path.Combine(NewFolder(), "Test.dbdf")
+        If fileName Is Nothing Then fileName = Path.Combine(NewFolder(), "Test.dbdf")
         file.SaveAs(fileName)
         Dim tbl = AddTable(file.LastVersionWithAllTables, "tblCustomer", "Kunde")
         AddColumn(tbl, "Id", DataType.AutoNumber, True)
