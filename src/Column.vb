@@ -85,8 +85,9 @@ Public Class Column
             Return GetData(Of String)("Name", "")
         End Get
         Set(ByVal value As String)
+            Dim nameChanged As Boolean = Not Me.Name.Equals(value)
             SetData("Name", value)
-            If Not Me.Name.Equals(value) AndAlso String.IsNullOrWhiteSpace(Me.Caption) Then
+            If nameChanged AndAlso String.IsNullOrWhiteSpace(Me.Caption) Then
                 Me.Caption = value
             End If
         End Set

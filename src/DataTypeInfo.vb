@@ -154,8 +154,8 @@ Public Structure DataTypeInfo
 					' VarChar without parentheses defaults to 50 characters.
 					size = 50
 				Else
-					If Me.DataType = DataType.Image Then
-						Me.Size = -1
+					If tmp = DataType.Image Then
+						size = -1
 					Else
 						size = 0
 					End If

@@ -43,9 +43,10 @@ Public Class Table
          Return GetData(Of String)("Name", "")
       End Get
       Set(ByVal value As String)
+         Dim nameChanged As Boolean = Not Name.Equals(value)
          SetData(Of String)("Name", value)
 
-         If Not Name.Equals(value) Then
+         If nameChanged Then
             If String.IsNullOrWhiteSpace(Caption) Then
                Caption = value
             End If
