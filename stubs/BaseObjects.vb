@@ -129,7 +129,6 @@ Namespace Ixtelix.Core
             Dim ordered As IOrderedEnumerable(Of T) = Nothing
             For Each name In _sort.Split(","c).Select(Function(part) part.Trim()).Where(Function(part) part.Length > 0)
                 Dim prop = properties(name)
-                If prop Is Nothing Then Throw New ArgumentException("Die Eigenschaft """ & name & """ zum Sortieren wurde nicht gefunden!", NameOf(Sort))
                 Dim key As Func(Of T, Object) = Function(entry) prop.GetValue(entry)
                 If ordered Is Nothing Then
                     ordered = If(_direction = ListSortDirection.Ascending, Items.OrderBy(key, Comparer(Of Object).Default), Items.OrderByDescending(key, Comparer(Of Object).Default))

@@ -1,5 +1,3 @@
-Imports Entity.DBShema
-
 ''' <summary>
 ''' The Friend helpers that schema compilers call through InternalsVisibleTo.
 ''' </summary>

@@ -1,5 +1,4 @@
 Imports System.Xml.Linq
-Imports Entity.DBShema
 
 ''' <summary>
 ''' Saving and opening definition files, their change tracking and cloning.

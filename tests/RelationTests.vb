@@ -1,5 +1,3 @@
-Imports Entity.DBShema
-
 Public Class RelationTests
 
     ''' <summary>

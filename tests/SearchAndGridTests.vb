@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Globalization
-Imports Entity.DBShema
 Imports Ixtelix.Core
 
 Public Class SearchAndGridTests

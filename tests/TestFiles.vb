@@ -1,5 +1,3 @@
-Imports Entity.DBShema
-
 ''' <summary>
 ''' Temporary folders and definition files built the way a caller builds them.
 ''' </summary>

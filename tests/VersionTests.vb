@@ -1,5 +1,3 @@
-Imports Entity.DBShema
-
 ''' <summary>
 ''' Versions, their views over earlier versions, and edits written back from a view.
 ''' </summary>
