@@ -1,4 +1,4 @@
-﻿Imports Atus.Core
+Imports Atus.Core
 Imports Atus.Core.Extensions
 Imports System.ComponentModel
 Imports System.IO
