@@ -46,11 +46,7 @@ Namespace Ixtelix.Core
 
         Protected Sub SetData(Of T)(name As String, value As T)
             Dim oldValue As Object = Nothing
-            If Not _data.TryGetValue(name, oldValue) Then
-                Dim typeDefault As T = Nothing
-                oldValue = typeDefault
-            End If
-            If Object.Equals(oldValue, value) Then Return
+            If _data.TryGetValue(name, oldValue) AndAlso Object.Equals(oldValue, value) Then Return
             If Not RaiseChangedEvents Then
                 _data(name) = value
                 Return
@@ -226,7 +222,7 @@ Namespace Ixtelix.Core
         End Function
 
         ''' <summary>
-        ''' Accepts the owned objects, validates this one and clears its mark; errors stay readable.
+        ''' Accepts the owned objects, validates this one, commits and then clears its mark; errors stay readable.
         ''' </summary>
         Public Overrides Sub AcceptChanges() Implements ITracked.AcceptChanges
             If _accepting Then Return
@@ -238,9 +234,9 @@ Namespace Ixtelix.Core
                 Next
                 ClearError()
                 Validating()
+                If Not NoRaiseAcceptChangesCommitted Then OnAcceptChangesCommitted(hadChanges)
                 MyBase.AcceptChanges()
                 _isNew = False
-                If Not NoRaiseAcceptChangesCommitted Then OnAcceptChangesCommitted(hadChanges)
             Finally
                 _accepting = False
             End Try

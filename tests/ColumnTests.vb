@@ -95,11 +95,12 @@ Public Class ColumnTests
     <Fact>
     Public Sub ValidatingMarksEveryError()
         Dim customer = NewSavedFile().Versions(100).Tables.Find("tblCustomer")
-        Dim col As New Column With {.Name = "", .DataType = DataType.Int, .Number = -1, .Version = 100, .PKTableId = 3}
+        Dim col As New Column With {.Name = "", .DataType = DataType.None, .Number = -1, .Version = 100, .PKTableId = 3}
+        Assert.Equal(DataType.None, col.DataType)
         customer.Columns.Add(col)
-        col.DataType = DataType.None
         col.Version = 101
         col.AcceptChanges()
+        Assert.Equal("Es muss ein Datentyp angegeben werden!", col("DataTypeAsString"))
         Assert.Equal({"Caption", "DataTypeAsString", "Name", "Number", "PKColumnId", "Version"},
                      {"Id", "DataTypeAsString", "Size", "Version", "Number", "Name", "Caption", "PKColumnId", "DefaultValue"}.Where(Function(c) col(c) <> "").OrderBy(Function(c) c))
 

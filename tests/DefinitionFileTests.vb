@@ -7,8 +7,8 @@ Public Class DefinitionFileTests
 
     ''' <summary>
     ''' Two groups, two versions, tables added in Id order opposite to their names, columns of
-    ''' several types with keys and defaults, a method and a relation with two pairs; version 101
-    ''' renames a table and deletes a column.
+    ''' several types with keys and defaults, a table and a column not released, a method and a
+    ''' relation with two pairs; version 101 renames a table and deletes a column.
     ''' </summary>
     Friend Shared Function NewRichFile(fileName As String) As DBDefinitionFile
         Dim file As New DBDefinitionFile()
@@ -22,6 +22,7 @@ Public Class DefinitionFileTests
         Dim customer = AddTable(view, "tblCustomer", "Kunde")
         customer.Description = "Die Kunden"
         customer.GroupId = file.Groups.Find("Auswertung").Id
+        customer.IsReleased = False
         customer.AcceptChanges()
         Dim customerId = AddColumn(customer, "Id", DataType.AutoNumber, True)
         Dim customerName = AddColumn(customer, "Name", DataType.VarChar)
@@ -32,6 +33,7 @@ Public Class DefinitionFileTests
         amount.DataTypeAsString = "Decimal(18,2)"
         amount.DefaultValue = "0"
         amount.AllowNull = True
+        amount.IsReleased = False
         amount.AcceptChanges()
         Dim created = AddColumn(customer, "Created", DataType.DateTime)
         created.DefaultValueExpression = "GETDATE()"
@@ -81,6 +83,8 @@ Public Class DefinitionFileTests
         Assert.True(opened.Versions(101).Tables.Find("tblCustomer").Columns.Find("Old").Deleted)
         Assert.True(customer.Columns.Find("Name").IsUniqueKey)
         Assert.Equal("0", customer.Columns.Find("Amount").DefaultValue)
+        Assert.False(customer.IsReleased)
+        Assert.Equal({True, True, False, True, True}, customer.Columns.Select(Function(c) c.IsReleased))
         Assert.Equal("GETDATE()", customer.Columns.Find("Created").DefaultValueExpression)
         Assert.Equal("tblOrders", opened.Versions(101).Tables.ItemById(1).Name)
         Assert.Equal("tblOrder", opened.Versions(100).Tables.ItemById(1).Name)
@@ -177,6 +181,8 @@ Public Class DefinitionFileTests
         file.AcceptChanges()
 
         Assert.False(file.IsStored)
+        Assert.False(file.HasChanges)
+        Assert.False(CType(file.Clone(), DBDefinitionFile).HasChanges)
         Assert.Equal(1, events)
         Assert.Equal("tester", file.EditedBy)
         Assert.InRange(file.Modified, before, Date.Now)
