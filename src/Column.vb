@@ -590,36 +590,40 @@ Public Class Column
                     Throw New InvalidOperationException(Format("ExceptionVersionNotFound", Me.Version.ToString(CultureInfo.CurrentCulture)))
                 End If
                 ' Both shared flags are turned on for the copy and later put back to their
-                ' earlier values, not simply reset to False.
+                ' earlier values, not simply reset to False, also when the copy ends early or
+                ' fails.
                 Dim nRCE As Boolean = DBDefinitionFile.NoRunChangedEvent
                 DBDefinitionFile.NoRunChangedEvent = True
                 Dim dVS As Boolean = DBVersions.DisableStrongVersionCheck
                 DBVersions.DisableStrongVersionCheck = True
 
-                ' A table missing from the target version is added as a clone that carries
-                ' that version's number.
-                Dim t As Table = v.Tables.ItemById(Me.Table.Id)
-                If t Is Nothing Then
-                    t = DirectCast(Me.Table.Clone(True), Table)
+                Try
+                    ' A table missing from the target version is added as a clone that carries
+                    ' that version's number.
+                    Dim t As Table = v.Tables.ItemById(Me.Table.Id)
                     If t Is Nothing Then
-                        Return
+                        t = DirectCast(Me.Table.Clone(True), Table)
+                        If t Is Nothing Then
+                            Return
+                        End If
+                        t.Version = v.Number
+                        v.Tables.Add(t)
                     End If
-                    t.Version = v.Number
-                    v.Tables.Add(t)
-                End If
-                ' The column is looked up by Id, not by Number or Name. When the column found
-                ' is this same instance, there is nothing to copy.
-                Dim c As Column = t.Columns.ItemById(MyBase.Id)
-                If c Is Nothing Then
-                    ' cloningInProgress is False here because the branch above checks it, so
-                    ' Clone returns a copy.
-                    c = DirectCast(Me.Clone, Column)
-                    t.Columns.Add(c)
-                ElseIf c IsNot Me Then
-                    c.SaveChanges(Me)
-                End If
-                DBVersions.DisableStrongVersionCheck = dVS
-                DBDefinitionFile.NoRunChangedEvent = nRCE
+                    ' The column is looked up by Id, not by Number or Name. When the column found
+                    ' is this same instance, there is nothing to copy.
+                    Dim c As Column = t.Columns.ItemById(MyBase.Id)
+                    If c Is Nothing Then
+                        ' cloningInProgress is False here because the branch above checks it, so
+                        ' Clone returns a copy.
+                        c = DirectCast(Me.Clone, Column)
+                        t.Columns.Add(c)
+                    ElseIf c IsNot Me Then
+                        c.SaveChanges(Me)
+                    End If
+                Finally
+                    DBVersions.DisableStrongVersionCheck = dVS
+                    DBDefinitionFile.NoRunChangedEvent = nRCE
+                End Try
                 ' The flags are restored first, so the version's accept runs with normal
                 ' events and checks.
                 DirectCast(v, EditableObjectExtended).AcceptChanges()
@@ -842,13 +846,17 @@ Public Class Column
             result = False
             SetColumnError("Die Bezeichnung """ & Me.Caption & """ wird bereits verwendet!", "Caption")
         End If
-        result = AnalyzeKey(True)
+        If Not AnalyzeKey(True) Then
+            result = False
+        End If
         ' Setting a referenced table requires a referenced column as well.
         If Me.PKTableId > 0 AndAlso Me.PKColumnId <= 0 Then
             result = False
             SetColumnError("Wenn eine Tabellen-ID gesetzt wurde, muss auch eine Spalten-ID gesetzt werden!", "PKColumnId")
         End If
-        result = ValidateDefaultValue()
+        If Not ValidateDefaultValue() Then
+            result = False
+        End If
         Return result
     End Function
 
@@ -889,10 +897,11 @@ Public Class Column
     ''' <summary>
     ''' Reads column 0's key list and reports its errors on Key. With validate False it also
     ''' applies the list: IsKey is cleared on key columns not listed, then set on every listed
-    ''' column that exists. Only a saved column 0 of a composite key table is handled.
+    ''' column that exists. Only a saved column 0 of a composite key table is handled. Returns
+    ''' False when the key list has errors.
     ''' </summary>
     Private Function AnalyzeKey(ByVal keyString As String, ByVal validate As Boolean) As Boolean
-        Dim result As Boolean = False
+        Dim result As Boolean = True
         If MyBase.IsNew Then
             Return result
         End If
@@ -911,7 +920,7 @@ Public Class Column
             ' existing IsKey flags.
             If keyString Is Nothing OrElse String.IsNullOrEmpty(keyString) Then
                 SetColumnError(MyBase.Get("ValitatingNoPrimaryKeyColumnsSelected"), "Key")
-                result = True
+                result = False
                 Return result
             End If
             ' For example, "2,5" gives "2" and "5". "0,3" reports that column 0 must not be in
@@ -967,7 +976,7 @@ Public Class Column
             Next
             ' All messages are joined, one per line, and set on Key at once.
             If Not String.IsNullOrEmpty(errTxt) Then
-                result = True
+                result = False
                 SetColumnError(errTxt, "Key")
             End If
         Catch ex As Exception
@@ -995,13 +1004,13 @@ Public Class Column
         If Me.PKTableId <= 0 Then
             Return result
         End If
-        If Not Me.PKTable.CompositeKey Then
+        If Me.PKTable Is Nothing OrElse Not Me.PKTable.CompositeKey Then
             Return False
         End If
         If Me.PKColumnId = 0 Then
             Return result
         End If
-        If String.IsNullOrWhiteSpace(Me.PKColumn.Key) Then
+        If Me.PKColumn Is Nothing OrElse String.IsNullOrWhiteSpace(Me.PKColumn.Key) Then
             Return result
         End If
         Try
@@ -1235,21 +1244,21 @@ Public Class Column
 
     Public Shared Operator =(ByVal objA As Column, ByVal objB As Column) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB Is Nothing
         End If
         Return objA.Equals(objB)
     End Operator
 
     Public Shared Operator <>(ByVal objA As Column, ByVal objB As Column) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB IsNot Nothing
         End If
         Return Not objA.Equals(objB)
     End Operator
 
     Public Shared Operator <(ByVal objA As Column, ByVal objB As Column) As Boolean
         If objA Is Nothing Then
-            Return True
+            Return objB IsNot Nothing
         End If
         If objB Is Nothing Then
             Return False
@@ -1263,7 +1272,7 @@ Public Class Column
 
     Public Shared Operator >(ByVal objA As Column, ByVal objB As Column) As Boolean
         If objB Is Nothing Then
-            Return True
+            Return objA IsNot Nothing
         End If
         If objA Is Nothing Then
             Return False

@@ -113,7 +113,8 @@ Module ColumnExtensions
 			Dim resval As Object = CStr(Nothing)
 			' A literal that does not parse for the column type yields an empty string. Dates are
 			' quoted in invariant "yyyy-MM-dd HH:mm:ss", booleans become 1 or 0, numbers stay
-			' unquoted and everything else is single-quoted.
+			' unquoted in invariant form and everything else is single-quoted, with each quote
+			' inside doubled.
 			If column.DataType.TryParseToNetType(column.DefaultValue, resval) Then
 				If column.DataType.GetNetType.IsDateType Then
 					result.Append("'")
@@ -126,10 +127,10 @@ Module ColumnExtensions
 						result.Append(0)
 					End If
 				ElseIf column.DataType.GetNetType.IsNumericType Then
-					result.Append(resval)
+					result.Append(Convert.ToString(resval, CultureInfo.InvariantCulture))
 				Else
 					result.Append("'")
-					result.Append(resval)
+					result.Append(resval.ToString().Replace("'", "''"))
 					result.Append("'")
 				End If
 

@@ -528,6 +528,7 @@ Public Class Table
       '* Prüfung verschiedene Feldwerte zusammen
       '*************************************************************
       If Me.CompositeKey AndAlso Me.Columns.Find(0) Is Nothing Then
+         ret = False
          Me.SetColumnError("Wenn der Primärschlüssel zusammengesetzt wird, muss der Spalte, die als PK definiert ist, die Nr. 0 gesetzt werden!", "CompositeKey")
       End If
 
@@ -617,27 +618,26 @@ Public Class Table
    ' * IComparable(Of Table), Operatoren überladen
    ' ******************************************************************
    Public Shared Operator =(ByVal objA As Table, ByVal objB As Table) As Boolean
-      ' The result is False whenever objA is Nothing, even when objB is also Nothing.
+      ' Two Nothing references are equal.
       If objA Is Nothing Then
-         Return False
+         Return objB Is Nothing
       Else
          Return objA.Equals(objB)
       End If
    End Operator
 
    Public Shared Operator <>(ByVal objA As Table, ByVal objB As Table) As Boolean
-      ' The result is also False whenever objA is Nothing.
       If objA Is Nothing Then
-         Return False
+         Return objB IsNot Nothing
       Else
          Return Not objA.Equals(objB)
       End If
    End Operator
 
    Public Shared Operator <(ByVal objA As Table, ByVal objB As Table) As Boolean
-      ' The result is True whenever objA is Nothing, including when objB is Nothing.
+      ' Nothing is less than any table, as in Compare, but not less than Nothing.
       If objA Is Nothing Then
-         Return True
+         Return objB IsNot Nothing
       End If
       If objB Is Nothing Then
          Return False
@@ -652,7 +652,7 @@ Public Class Table
 
    Public Shared Operator >(ByVal objA As Table, ByVal objB As Table) As Boolean
       If objB Is Nothing Then
-         Return True
+         Return objA IsNot Nothing
       End If
       If objA Is Nothing Then
          Return False

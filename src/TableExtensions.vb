@@ -30,20 +30,21 @@ Friend Module TableExtensions
         Dim versions As DBVersions = table.DBVersion.DBDefinitionFile.Versions
 
         'holen der vorigen Version
-        Dim versionList As List(Of DBVersion) = (From itm In versions Order By itm.Number Descending).ToList
-        ' Versions are sorted by Number descending, and index 1 is the second-highest number,
-        ' whichever version the table belongs to. For numbers 3, 2 and 1 this is version 2.
-        If versionList.Count <= 1 Then
-            'Es gibt nur eine, also wird die aktuelle zurückgegeben.
+        Dim versionList As List(Of DBVersion) = (From itm In versions Where itm.Number < table.DBVersion.Number Order By itm.Number Descending).ToList
+        ' Only versions below the table's own are taken, sorted by Number descending, and index 0
+        ' is the one just before it. For numbers 3, 2 and 1 and a table of version 2 this is
+        ' version 1.
+        If versionList.Count = 0 Then
+            'Es gibt keine vorherige, also wird die aktuelle zurückgegeben.
             Return table
         End If
 
-        If versionList(1) Is Nothing Then
+        If versionList(0) Is Nothing Then
             Throw New InvalidOperationException("Fehler beim ermitteln der vorherigen Version.")
         End If
 
         'Daraus wird die vorherige Tabelle
-        Dim previousTable As Table = versionList(1).View.Tables.ItemById(table.Id)
+        Dim previousTable As Table = versionList(0).View.Tables.ItemById(table.Id)
 
         ' The table id is not found in that version, so the table is compared with itself.
         If previousTable Is Nothing Then

@@ -112,6 +112,7 @@ Public Class ColumnTests
         Assert.Equal("Die Bezeichnung ""ID"" wird bereits verwendet!", twin("Caption"))
         Assert.Equal("Die grösse des Datentyps muss mind. 1 oder -1 für ""max"" sein!", twin("Size"))
         Assert.Equal("", twin("DefaultValue"))
+        Assert.False(Validates(twin))
 
         Dim defaults = {(DataType.Int, "abc", False), (DataType.Int, "12", True), (DataType.Boolean, "1", True), (DataType.AutoNumber, "1", False), (DataType.DateTime, "2024-01-31", True), (DataType.Guid, "x", False)}
         For Each item In defaults
@@ -171,6 +172,7 @@ Public Class ColumnTests
         Assert.True(tbl.Columns.Find(2).IsKey)
         key.AcceptChanges()
         Assert.Equal("", key("Key"))
+        Assert.True(Validates(key))
     End Sub
 
     <Fact>
@@ -184,6 +186,8 @@ Public Class ColumnTests
         key.Key = "2,9,x"
         Assert.Contains("Die Spalte Nr. 9 ist nicht vorhanden!", key("Key"))
         Assert.Contains("""x"" ist keine Zahl!", key("Key"))
+        Assert.False(Validates(key))
+        Assert.True(Validates(tbl.Columns.Find(2)))
 
         Dim customer = file.LastVersionWithAllTables.Tables.Find("tblCustomer")
         customer.CompositeKey = True

@@ -63,6 +63,14 @@ Public Class CompilerHelperTests
         Assert.Equal("", NewColumn(DataType.Int, "", allowNull:=True).GetDefaultValueWhenRequired())
         Assert.Equal("", NewColumn(DataType.Int, "", isKey:=True).GetDefaultValueWhenRequired())
         Assert.Equal("7", NewColumn(DataType.Int, "7", isKey:=True).GetDefaultValueWhenRequired())
+        Assert.Equal("'O''Brien'", NewColumn(DataType.VarChar, "O'Brien").GetDefaultValueWhenRequired())
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("1.5", NewColumn(DataType.Decimal, "1,5").GetDefaultValueWhenRequired())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -122,7 +130,7 @@ Public Class CompilerHelperTests
     End Sub
 
     <Fact>
-    Public Sub PreviousVersionOfATableComesFromTheSecondHighestVersion()
+    Public Sub PreviousVersionOfATableComesFromTheVersionBeforeItsOwn()
         Dim file = NewSavedFile()
         Dim onlyVersion = file.LastVersionWithAllTables.Tables.Find("tblCustomer")
         Assert.Same(onlyVersion, onlyVersion.GetPreviousVersionOfTable())

@@ -141,6 +141,12 @@ Public Class TableTests
         Assert.Equal("Die Bezeichnung ""Kunde"" wird bereits verwendet!", twin("Caption"))
         Assert.Equal("", twin("Group"))
 
+        Dim fresh = NewSavedFile().Versions(100).Tables.Find("tblCustomer")
+        Assert.True(Validates(fresh))
+        fresh.CompositeKey = True
+        Assert.False(Validates(fresh))
+        Assert.NotEqual("", fresh("CompositeKey"))
+
         customer.Deleted = True
         twin.AcceptChanges()
         Assert.Equal("", twin("Name"))
@@ -160,9 +166,12 @@ Public Class TableTests
         Assert.Equal(0, Table.Compare(a, New Table With {.Name = "tbla"}))
         Assert.Equal(-1, Table.Compare(Nothing, a))
         Assert.Equal(1, a.CompareTo(Nothing))
-        Assert.False(nothingTable = nothingTable)
+        Assert.True(nothingTable = nothingTable)
+        Assert.True(nothingTable <> a)
         Assert.True(nothingTable < a)
         Assert.True(a > nothingTable)
+        Assert.False(nothingTable < nothingTable)
+        Assert.False(nothingTable > nothingTable)
         Assert.False(a.Equals(New Column With {.Name = "tblA"}))
     End Sub
 

@@ -33,6 +33,13 @@ Friend Module TestFiles
     End Function
 
     ''' <summary>
+    ''' The result of the object's Validating, called as the base library calls it.
+    ''' </summary>
+    Friend Function Validates(obj As Object) As Boolean
+        Return CBool(obj.GetType().GetMethod("Validating", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(obj, Nothing))
+    End Function
+
+    ''' <summary>
     ''' A new file saved once as Test.dbdf in a new folder, then given the customer table (Id, Name)
     ''' and saved again.
     ''' </summary>
