@@ -675,27 +675,23 @@ Public Class Relation
 #Region "Operator Overloads"
 
     ''' <summary>
-    ''' Returns False whenever objA is Nothing, even if objB is Nothing too.
+    ''' Two Nothing operands are equal.
     ''' </summary>
     Public Shared Operator =(ByVal objA As Relation, ByVal objB As Relation) As Boolean
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB Is Nothing
         Return objA.Equals(objB)
     End Operator
 
-    ''' <summary>
-    ''' Also returns False when objA is Nothing, so with a left Nothing operand both = and
-    ''' &lt;&gt; are False.
-    ''' </summary>
     Public Shared Operator <>(ByVal objA As Relation, ByVal objB As Relation) As Boolean
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB IsNot Nothing
         Return Not objA.Equals(objB)
     End Operator
 
     ''' <summary>
-    ''' A left Nothing is less than anything, including another Nothing.
+    ''' A left Nothing is less than any relation, but not less than another Nothing.
     ''' </summary>
     Public Shared Operator <(ByVal objA As Relation, ByVal objB As Relation) As Boolean
-        If objA Is Nothing Then Return True
+        If objA Is Nothing Then Return objB IsNot Nothing
         If objB Is Nothing Then Return False
         If objA.CompareTo(objB) < 0 Then Return True
 
@@ -703,10 +699,10 @@ Public Class Relation
     End Operator
 
     ''' <summary>
-    ''' A right Nothing makes the result True, even when objA is Nothing as well.
+    ''' Any relation is greater than a right Nothing; Nothing is not greater than Nothing.
     ''' </summary>
     Public Shared Operator >(ByVal objA As Relation, ByVal objB As Relation) As Boolean
-        If objB Is Nothing Then Return True
+        If objB Is Nothing Then Return objA IsNot Nothing
         If objA Is Nothing Then Return False
         If objA.CompareTo(objB) > 0 Then Return True
 
@@ -726,25 +722,28 @@ Public Class Relation
     ''' <returns>A cloned object with a full copy of all elements, assigned to the same definition file</returns>
     Public Function Clone() As Object Implements ICloneable.Clone
         ' Change events are suppressed while the copy is built, then the previous flag value
-        ' is restored rather than simply set to False.
+        ' is restored rather than simply set to False, also when the copy fails.
         Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         DBDefinitionFile.NoRunChangedEvent = True
         'Clone the relation
         Dim relation As Relation
-        ' The XML round trip copies the serialized properties, including RelationColumns.
-        ' XmlIgnore'd members such as the definition file and the cached tables are not
-        ' carried over.
-        Using stream As New MemoryStream()
-            Dim writer As XmlWriter = XmlWriter.Create(stream, DBDefinitionFile.GetXmlWriterSettings())
-            Dim formatter As XmlSerializer = New XmlSerializer(GetType(Relation))
-            formatter.Serialize(writer, Me)
-            stream.Seek(0, SeekOrigin.Begin)
-            relation = DirectCast(formatter.Deserialize(New XmlTextReader(stream)), Relation)
-        End Using
-        ' Reattaches the copy to the same definition file, since that link is not serialized.
-        relation.SetDBDefinition(Me.DBDefinitionFile)
-        relation.AcceptChanges()
-        DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
+        Try
+            ' The XML round trip copies the serialized properties, including RelationColumns.
+            ' XmlIgnore'd members such as the definition file and the cached tables are not
+            ' carried over.
+            Using stream As New MemoryStream()
+                Dim writer As XmlWriter = XmlWriter.Create(stream, DBDefinitionFile.GetXmlWriterSettings())
+                Dim formatter As XmlSerializer = New XmlSerializer(GetType(Relation))
+                formatter.Serialize(writer, Me)
+                stream.Seek(0, SeekOrigin.Begin)
+                relation = DirectCast(formatter.Deserialize(New XmlTextReader(stream)), Relation)
+            End Using
+            ' Reattaches the copy to the same definition file, since that link is not serialized.
+            relation.SetDBDefinition(Me.DBDefinitionFile)
+            relation.AcceptChanges()
+        Finally
+            DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
+        End Try
         Return relation
     End Function
 

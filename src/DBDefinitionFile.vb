@@ -957,11 +957,11 @@ Public Class DBDefinitionFile
         Return Me.FileName.ToUpperInvariant().GetHashCode()
     End Function
     Public Shared Operator =(ByVal objA As DBDefinitionFile, ByVal objB As DBDefinitionFile) As Boolean
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB Is Nothing
         Return objA.Equals(objB)
     End Operator
     Public Shared Operator <>(ByVal objA As DBDefinitionFile, ByVal objB As DBDefinitionFile) As Boolean
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB IsNot Nothing
         Return Not objA.Equals(objB)
     End Operator
     ''' <summary>

@@ -30,8 +30,8 @@ Module DBDefinitionFileExtensions
 		End If
 		If relation.RelationColumns.Count = 0 Then Return ""
 		' Ordering by FK column number, then PkColumnId, makes the chosen column independent of
-		' collection order.
-		Dim relCol = relation.RelationColumns.OrderBy(Function(itm) itm.FkColumn.Number).ThenBy(Function(itm) itm.PkColumnId).FirstOrDefault()
+		' collection order. A pair without an FK column sorts first.
+		Dim relCol = relation.RelationColumns.OrderBy(Function(itm) itm.FkColumn?.Number).ThenBy(Function(itm) itm.PkColumnId).FirstOrDefault()
 		If relCol Is Nothing Then Return ""
 		If relCol.FkColumn Is Nothing Then Return ""
 		Return relCol.FkColumn.Name

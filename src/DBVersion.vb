@@ -321,9 +321,9 @@ Public Class DBVersion
         If _loadingView Then
             Return GetRelObject(Of DBVersion)("View")
         End If
-        _loadingView = True
         If IsView Then Throw New InvalidOperationException("Von einer Ansicht kann keine Ansicht aufgerufen werden!")
         If (DBDefinitionFile Is Nothing) Then Throw New InvalidOperationException("Eine Sicht kann erst abgerufen werden, wenn die Version der Versionsliste hinzugefügt wurde!")
+        _loadingView = True
 
         ' The build runs with change events, the strong version check and commit notifications
         ' switched off. These flags are Shared or definition-wide, so their previous values
@@ -470,21 +470,20 @@ Public Class DBVersion
 #Region "Operator-Overloads"
 
     Public Shared Operator =(objA As DBVersion, objB As DBVersion) As Boolean
-        ' With Nothing on the left, both = and <> return False, even when the right side is
-        ' also Nothing.
-        If objA Is Nothing Then Return False
+        ' Two Nothing operands are equal.
+        If objA Is Nothing Then Return objB Is Nothing
         Return objA.Equals(objB)
     End Operator
 
     Public Shared Operator <>(objA As DBVersion, objB As DBVersion) As Boolean
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB IsNot Nothing
         Return Not objA.Equals(objB)
     End Operator
 
     Public Shared Operator <(objA As DBVersion, objB As DBVersion) As Boolean
-        ' A Nothing left operand counts as smaller. It is checked before the right side, so
-        ' Nothing < Nothing is True.
-        If objA Is Nothing Then Return True
+        ' A Nothing left operand counts as smaller, as in Compare, but Nothing < Nothing is
+        ' False.
+        If objA Is Nothing Then Return objB IsNot Nothing
         If objB Is Nothing Then Return False
         If objA.CompareTo(objB) < 0 Then
             Return True
@@ -494,9 +493,8 @@ Public Class DBVersion
     End Operator
 
     Public Shared Operator >(objA As DBVersion, objB As DBVersion) As Boolean
-        ' A Nothing right operand counts as smaller. It is checked first, so Nothing > Nothing
-        ' is True.
-        If objB Is Nothing Then Return True
+        ' A Nothing right operand counts as smaller, but Nothing > Nothing is False.
+        If objB Is Nothing Then Return objA IsNot Nothing
         If objA Is Nothing Then Return False
         If objA.CompareTo(objB) > 0 Then
             Return True
@@ -519,32 +517,34 @@ Public Class DBVersion
 
     Public Function Clone() As Object Implements ICloneable.Clone
         ' Requires an attached definition. Change events are suppressed during the round trip,
-        ' so deserializing does not stamp EditedBy or Modified.
+        ' so deserializing does not stamp EditedBy or Modified, and restored also when it fails.
         Dim _NoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         DBDefinitionFile.NoRunChangedEvent = True
 
         Dim _Version As DBVersion
-        ' Deep copy by an XML serialization round trip. Only serialized members survive.
-        Using ms = New MemoryStream()
-            Dim writer = XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
+        Try
+            ' Deep copy by an XML serialization round trip. Only serialized members survive.
+            Using ms = New MemoryStream()
+                Dim writer = XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
 
-            Dim ser As New XmlSerializer(GetType(DBVersion))
+                Dim ser As New XmlSerializer(GetType(DBVersion))
 
-            ser.Serialize(writer, Me)
+                ser.Serialize(writer, Me)
 
-            ' Rewinds the stream so the reader starts at the beginning of the written XML.
-            ms.Seek(0, SeekOrigin.Begin)
-            Dim reader = New XmlTextReader(ms)
+                ' Rewinds the stream so the reader starts at the beginning of the written XML.
+                ms.Seek(0, SeekOrigin.Begin)
+                Dim reader = New XmlTextReader(ms)
 
-            _Version = CType(ser.Deserialize(reader), DBVersion)
-        End Using
-        ' The definition link is XmlIgnore, so the copy must be reattached.
-        _Version.SetDBDefinition(DBDefinitionFile)
+                _Version = CType(ser.Deserialize(reader), DBVersion)
+            End Using
+            ' The definition link is XmlIgnore, so the copy must be reattached.
+            _Version.SetDBDefinition(DBDefinitionFile)
 
-        ' The copy starts with no pending changes.
-        CType(_Version, EditableObjectExtended).AcceptChanges()
-
-        DBDefinitionFile.NoRunChangedEvent = _NoRunChangedEvent
+            ' The copy starts with no pending changes.
+            CType(_Version, EditableObjectExtended).AcceptChanges()
+        Finally
+            DBDefinitionFile.NoRunChangedEvent = _NoRunChangedEvent
+        End Try
 
         Return _Version
     End Function

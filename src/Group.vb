@@ -306,22 +306,21 @@ Public Class Group
     End Function
 
     Public Shared Operator =(ByVal objA As Group, ByVal objB As Group) As Boolean
-        ' With objA Nothing the result is False, even when objB is also Nothing.
-        If objA Is Nothing Then Return False
+        ' Two Nothing operands are equal.
+        If objA Is Nothing Then Return objB Is Nothing
 
         Return objA.Equals(objB)
     End Operator
 
     Public Shared Operator <>(ByVal objA As Group, ByVal objB As Group) As Boolean
-        ' With objA Nothing the result is False, whatever objB is.
-        If objA Is Nothing Then Return False
+        If objA Is Nothing Then Return objB IsNot Nothing
 
         Return Not objA.Equals(objB)
     End Operator
 
     Public Shared Operator <(ByVal objA As Group, ByVal objB As Group) As Boolean
-        ' objA Nothing gives True even when objB is also Nothing.
-        If objA Is Nothing Then Return True
+        ' objA Nothing is less than any group, as in Compare, but not less than Nothing.
+        If objA Is Nothing Then Return objB IsNot Nothing
         If objB Is Nothing Then Return False
 
         If objA.CompareTo(objB) < 0 Then
@@ -332,8 +331,8 @@ Public Class Group
     End Operator
 
     Public Shared Operator >(ByVal objA As Group, ByVal objB As Group) As Boolean
-        ' objB Nothing gives True even when objA is also Nothing.
-        If objB Is Nothing Then Return True
+        ' Any group is greater than objB Nothing; Nothing is not greater than Nothing.
+        If objB Is Nothing Then Return objA IsNot Nothing
         If objA Is Nothing Then Return False
 
         If objA.CompareTo(objB) > 0 Then
@@ -360,33 +359,35 @@ Public Class Group
         Dim group As Group
 
         ' Clone requires an attached definition file. Change events are switched off while
-        ' cloning, and the earlier flag value is restored afterwards instead of simply
-        ' clearing it.
+        ' cloning, and the earlier flag value is restored afterwards, also when cloning fails,
+        ' instead of simply clearing it.
         Dim _NoRunChangedEvent = DBDefinitionFile.NoRunChangedEvent
         DBDefinitionFile.NoRunChangedEvent = True
 
-        Using ms As New MemoryStream
+        Try
+            Using ms As New MemoryStream
 
-            'Wichtig, nur bei "autoflush" und "false" ist der klonvorgang fehlerfrei
-            Dim writer As XmlWriter = XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
+                'Wichtig, nur bei "autoflush" und "false" ist der klonvorgang fehlerfrei
+                Dim writer As XmlWriter = XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
 
-            Dim x As New XmlSerializer(GetType(Group))
-            ' Only members the XmlSerializer writes are copied. The XmlIgnore references such
-            ' as DBVersion are not copied and are reattached below.
-            x.Serialize(writer, Me)
-            ' Rewinds the stream; otherwise the reader would start at its end.
-            ms.Seek(0, SeekOrigin.Begin)
+                Dim x As New XmlSerializer(GetType(Group))
+                ' Only members the XmlSerializer writes are copied. The XmlIgnore references such
+                ' as DBVersion are not copied and are reattached below.
+                x.Serialize(writer, Me)
+                ' Rewinds the stream; otherwise the reader would start at its end.
+                ms.Seek(0, SeekOrigin.Begin)
 
-            Dim reader As New System.Xml.XmlTextReader(ms)
-            group = CType(x.Deserialize(reader), Group)
-        End Using
+                Dim reader As New System.Xml.XmlTextReader(ms)
+                group = CType(x.Deserialize(reader), Group)
+            End Using
 
-        ' The clone shares this group's definition file and version and is not copied from
-        ' them.
-        group.SetDBDefinition(Me.DBDefinitionFile, Me.DBVersion)
-        group.AcceptChanges()
-
-        DBDefinitionFile.NoRunChangedEvent = _NoRunChangedEvent
+            ' The clone shares this group's definition file and version and is not copied from
+            ' them.
+            group.SetDBDefinition(Me.DBDefinitionFile, Me.DBVersion)
+            group.AcceptChanges()
+        Finally
+            DBDefinitionFile.NoRunChangedEvent = _NoRunChangedEvent
+        End Try
         Return group
     End Function
 

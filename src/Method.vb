@@ -256,7 +256,7 @@ Public Class Method
 
     Public Shared Operator =(objA As Method, objB As Method) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB Is Nothing
         Else
             Return objA.Equals(objB)
         End If
@@ -264,7 +264,7 @@ Public Class Method
 
     Public Shared Operator <>(objA As Method, objB As Method) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB IsNot Nothing
         Else
             Return Not objA.Equals(objB)
         End If
@@ -272,7 +272,7 @@ Public Class Method
 
     Public Shared Operator <(objA As Method, objB As Method) As Boolean
         If objA Is Nothing Then
-            Return True
+            Return objB IsNot Nothing
         ElseIf objB Is Nothing Then
             Return False
         ElseIf objA.CompareTo(objB) < 0 Then
@@ -284,7 +284,7 @@ Public Class Method
 
     Public Shared Operator >(objA As Method, objB As Method) As Boolean
         If objB Is Nothing Then
-            Return True
+            Return objA IsNot Nothing
         ElseIf objA Is Nothing Then
             Return False
         ElseIf objA.CompareTo(objB) > 0 Then
@@ -319,25 +319,27 @@ Public Class Method
 
         Dim oldRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         ' Events stay suppressed until the copy is accepted, so that accept does not write the
-        ' copy into a version.
+        ' copy into a version. The flag is put back also when the copy fails.
         DBDefinitionFile.NoRunChangedEvent = True
 
-        Using ms As New IO.MemoryStream()
-            Dim xw As Xml.XmlWriter = Xml.XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
-            Dim xs As New Xml.Serialization.XmlSerializer(GetType(Method))
+        Try
+            Using ms As New IO.MemoryStream()
+                Dim xw As Xml.XmlWriter = Xml.XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
+                Dim xs As New Xml.Serialization.XmlSerializer(GetType(Method))
 
-            xs.Serialize(xw, Me)
-            ' The stream is rewound so the deserializer reads the document from its start.
-            ms.Seek(0, IO.SeekOrigin.Begin)
+                xs.Serialize(xw, Me)
+                ' The stream is rewound so the deserializer reads the document from its start.
+                ms.Seek(0, IO.SeekOrigin.Begin)
 
-            Dim xr As New Xml.XmlTextReader(ms)
-            obj = DirectCast(xs.Deserialize(xr), Method)
-        End Using
+                Dim xr As New Xml.XmlTextReader(ms)
+                obj = DirectCast(xs.Deserialize(xr), Method)
+            End Using
 
-        obj.SetDbVersion(Me.DBVersion)
-        obj.AcceptChanges()
-
-        DBDefinitionFile.NoRunChangedEvent = oldRunChangedEvent
+            obj.SetDbVersion(Me.DBVersion)
+            obj.AcceptChanges()
+        Finally
+            DBDefinitionFile.NoRunChangedEvent = oldRunChangedEvent
+        End Try
 
         Return obj
     End Function

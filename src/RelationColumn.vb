@@ -255,7 +255,7 @@ Public Class RelationColumn
 
     Public Shared Operator =(objA As RelationColumn, objB As RelationColumn) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB Is Nothing
         Else
             Return objA.Equals(objB)
         End If
@@ -263,7 +263,7 @@ Public Class RelationColumn
 
     Public Shared Operator <>(objA As RelationColumn, objB As RelationColumn) As Boolean
         If objA Is Nothing Then
-            Return False
+            Return objB IsNot Nothing
         Else
             Return Not objA.Equals(objB)
         End If
@@ -271,7 +271,7 @@ Public Class RelationColumn
 
     Public Shared Operator <(objA As RelationColumn, objB As RelationColumn) As Boolean
         If objA Is Nothing Then
-            Return True
+            Return objB IsNot Nothing
         ElseIf objB Is Nothing Then
             Return False
         ElseIf objA.CompareTo(objB) < 0 Then
@@ -283,7 +283,7 @@ Public Class RelationColumn
 
     Public Shared Operator >(objA As RelationColumn, objB As RelationColumn) As Boolean
         If objB Is Nothing Then
-            Return True
+            Return objA IsNot Nothing
         ElseIf objA Is Nothing Then
             Return False
         ElseIf objA.CompareTo(objB) > 0 Then

@@ -105,6 +105,9 @@ Public Class CompilerHelperTests
 
         Assert.Equal({"2 relCustomerToOrder_InvoiceCustomerId", "3 relOrderToOrderItem", "1 relCustomerToOrder"}, file.Relations.Select(Function(r) r.Id & " " & r.Name))
         Assert.Equal("CustomerId", file.Relations.Last().GetFirstFkColName())
+        Dim unset As New Relation With {.PkTableId = customer.Id, .FkTableId = order.Id}
+        unset.RelationColumns.Add(New RelationColumn With {.PkColumnId = 1})
+        Assert.Equal("", unset.GetFirstFkColName())
         Assert.Equal("Customer", customer.CreateEntityClassName())
         Assert.Equal("Report", New Table With {.Name = "tblm_Report"}.CreateEntityClassName())
 

@@ -224,6 +224,8 @@ Public Class DefinitionFileTests
         Dim copy = CType(file.Clone(), DBDefinitionFile)
 
         Assert.Equal("", copy.FileName)
+        Dim noFile As DBDefinitionFile = Nothing
+        Assert.True(noFile <> copy)
         copy.SaveAs(Path.Combine(folder, "Copy.dbdf"))
         Assert.Equal(XDocument.Load(fileName).Root.Elements().Select(Function(e) e.ToString()),
                      XDocument.Load(Path.Combine(folder, "Copy.dbdf")).Root.Elements().Select(Function(e) e.ToString()))

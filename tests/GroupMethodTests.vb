@@ -60,6 +60,9 @@ Public Class GroupMethodTests
         Assert.True(New Group With {.Name = "A"} < standard)
         Assert.True(standard > Nothing)
         Assert.Equal(-1, Group.Compare(Nothing, standard))
+        Dim noGroup As Group = Nothing
+        Assert.True(noGroup = noGroup)
+        Assert.True(noGroup <> standard)
         Assert.Equal(("Standard", CObj(standard.Id)), (standard.CboDisplayMember, standard.CboValueMember))
     End Sub
 
@@ -89,6 +92,11 @@ Public Class GroupMethodTests
         Assert.Same(file.Versions(100), copy.DBVersion)
         Assert.True(copy = first)
         Assert.True(second < first)
+        Dim noMethod As Method = Nothing
+        Assert.True(noMethod = noMethod)
+        Assert.True(noMethod <> first)
+        Assert.Throws(Of ArgumentException)(Function() New Method With {.Name = "Lose"}.Clone())
+        Assert.False(DBDefinitionFile.NoRunChangedEvent)
         Assert.Equal(("GetCustomers", CObj(first.Id)), (first.CboDisplayMember, first.CboValueMember))
     End Sub
 

@@ -85,6 +85,11 @@ Public Class VersionTests
         Assert.False(v101.Tables(0).Columns.Find("Old").Deleted)
         Assert.Equal(2, v101.Tables(0).Columns.Count)
         Assert.Equal("tblA", file.Versions(100).Tables(0).Name)
+
+        Dim loose As New DBVersion With {.Number = 102}
+        Assert.Throws(Of InvalidOperationException)(Function() loose.View)
+        file.Versions.Add(loose)
+        Assert.Equal({"tblAlpha", "tblB", "tblC"}, loose.View.Tables.Select(Function(t) t.Name).OrderBy(Function(n) n))
     End Sub
 
     <Fact>
