@@ -592,9 +592,9 @@ Public Class Column
                 ' Both shared flags are turned on for the copy and later put back to their
                 ' earlier values, not simply reset to False, also when the copy ends early or
                 ' fails.
-                Dim nRCE As Boolean = DBDefinitionFile.NoRunChangedEvent
+                Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
                 DBDefinitionFile.NoRunChangedEvent = True
-                Dim dVS As Boolean = DBVersions.DisableStrongVersionCheck
+                Dim oldDisableStrongVersionCheck As Boolean = DBVersions.DisableStrongVersionCheck
                 DBVersions.DisableStrongVersionCheck = True
 
                 Try
@@ -621,12 +621,12 @@ Public Class Column
                         c.SaveChanges(Me)
                     End If
                 Finally
-                    DBVersions.DisableStrongVersionCheck = dVS
-                    DBDefinitionFile.NoRunChangedEvent = nRCE
+                    DBVersions.DisableStrongVersionCheck = oldDisableStrongVersionCheck
+                    DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
                 End Try
                 ' The flags are restored first, so the version's accept runs with normal
                 ' events and checks.
-                DirectCast(v, EditableObjectExtended).AcceptChanges()
+                v.AcceptChanges()
             End If
         End If
     End Sub
@@ -641,7 +641,7 @@ Public Class Column
         End If
         Dim props As ComponentModel.PropertyDescriptorCollection = ComponentModel.TypeDescriptor.GetProperties(GetType(Column))
         Dim prop As ComponentModel.PropertyDescriptor = Nothing
-        Dim nRCE As Boolean = DBDefinitionFile.NoRunChangedEvent
+        Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         DBDefinitionFile.NoRunChangedEvent = True
         Me.BeginEdit()
         For i As Integer = 0 To props.Count - 1
@@ -655,7 +655,7 @@ Public Class Column
             prop.SetValue(Me, prop.GetValue(other))
         Next
         Me.EndEdit()
-        DBDefinitionFile.NoRunChangedEvent = nRCE
+        DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
     End Sub
 
     ''' <summary>
@@ -925,7 +925,7 @@ Public Class Column
             End If
             ' For example, "2,5" gives "2" and "5". "0,3" reports that column 0 must not be in
             ' a composite key, and "4" alone reports that a single key column must be 0.
-            Dim keySplitter() As String = keyString.Split(CType(",", Char()))
+            Dim keySplitter() As String = keyString.Split(","c)
             Dim clms As List(Of Column) =
                 (From c As Column In Me.Table.Columns
                  Where c.IsKey
@@ -1020,20 +1020,20 @@ Public Class Column
                  Select c
                  Order By c.Number).ToList
             Dim keyString As New StringBuilder
-            For Each clmTmp As Column In clms
+            For Each keyColumn As Column In clms
                 ' Names containing "_" are matched through FindByPartialName on the text after
                 ' the first "_"; other names are matched on the full name. An unmatched column
                 ' becomes "?". For example, key columns "A_Id" and "A_Nr", with only "Id"
                 ' found here as number 3, give "3,?".
-                Dim clmName As Integer = clmTmp.Name.IndexOf("_"c)
-                If clmName > -1 Then
-                    Dim partName As String = clmTmp.Name.Substring(clmName + 1)
-                    Dim clmTmp2 As Column = Me.Table.Columns.FindByPartialName(partName)
-                    If clmTmp2 IsNot Nothing Then
+                Dim underscoreIndex As Integer = keyColumn.Name.IndexOf("_"c)
+                If underscoreIndex > -1 Then
+                    Dim partName As String = keyColumn.Name.Substring(underscoreIndex + 1)
+                    Dim matchedColumn As Column = Me.Table.Columns.FindByPartialName(partName)
+                    If matchedColumn IsNot Nothing Then
                         If keyString.Length > 0 Then
                             keyString.Append(",")
                         End If
-                        keyString.Append(clmTmp2.Number.ToString)
+                        keyString.Append(matchedColumn.Number.ToString)
                     Else
                         If keyString.Length > 0 Then
                             keyString.Append(",")
@@ -1041,13 +1041,12 @@ Public Class Column
                         keyString.Append("?")
                     End If
                 Else
-                    Dim clmName2 As String = clmTmp.Name
-                    Dim clmTmp3 As Column = Me.Table.Columns.Find(clmName2)
-                    If clmTmp3 IsNot Nothing Then
+                    Dim matchedColumn As Column = Me.Table.Columns.Find(keyColumn.Name)
+                    If matchedColumn IsNot Nothing Then
                         If keyString.Length > 0 Then
                             keyString.Append(",")
                         End If
-                        keyString.Append(clmTmp3.Number.ToString)
+                        keyString.Append(matchedColumn.Number.ToString)
                     Else
                         If keyString.Length > 0 Then
                             keyString.Append(",")
@@ -1307,19 +1306,19 @@ Public Class Column
         Dim clonedColumn As Column
         ' If this column had pending changes before the clone, they are marked again
         ' afterwards.
-        Dim hC As Boolean = Me.HasChanges
-        Dim nRCE As Boolean = DBDefinitionFile.NoRunChangedEvent
+        Dim hadChanges As Boolean = Me.HasChanges
+        Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         ' Suppressed so the dependent updates in OnPropertyChanged do not run while the copy
         ' is built and accepted.
         DBDefinitionFile.NoRunChangedEvent = True
         Using stream As New System.IO.MemoryStream()
             Dim writer As Xml.XmlWriter = Xml.XmlWriter.Create(stream, DBDefinitionFile.GetXmlWriterSettings)
-            Dim srs As New XmlSerializer(GetType(Column))
-            srs.Serialize(writer, Me)
+            Dim serializer As New XmlSerializer(GetType(Column))
+            serializer.Serialize(writer, Me)
             ' Rewinds so the serializer reads the XML it just wrote.
             stream.Seek(0, System.IO.SeekOrigin.Begin)
             Dim reader As New Xml.XmlTextReader(stream)
-            clonedColumn = DirectCast(srs.Deserialize(reader), Column)
+            clonedColumn = DirectCast(serializer.Deserialize(reader), Column)
         End Using
         If Me.Table IsNot Nothing Then
             clonedColumn.SetTable(Me.Table)
@@ -1327,10 +1326,10 @@ Public Class Column
         ' The copy starts with no pending changes. Its AcceptChanges cannot copy into a
         ' version because the flag is still set.
         clonedColumn.AcceptChanges()
-        If hC Then
+        If hadChanges Then
             SetHasChanges()
         End If
-        DBDefinitionFile.NoRunChangedEvent = nRCE
+        DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
         cloningInProgress = False
         Return clonedColumn
     End Function
