@@ -146,7 +146,7 @@ Public Class Method
         ' version number.
         Dim allProperties As ComponentModel.PropertyDescriptorCollection = ComponentModel.TypeDescriptor.GetProperties(GetType(Method))
         Dim prop As ComponentModel.PropertyDescriptor
-        Dim oldRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
+        Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
 
         ' The previous flag value is saved above and put back after the accept, so a caller that
         ' had already suppressed events stays suppressed.
@@ -159,7 +159,7 @@ Public Class Method
         Next
 
         Me.AcceptChanges()
-        DBDefinitionFile.NoRunChangedEvent = oldRunChangedEvent
+        DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
     End Sub
 
     Friend Function Search(searchText As String) As List(Of SearchResult)
@@ -317,7 +317,7 @@ Public Class Method
     Public Function Clone() As Object Implements ICloneable.Clone
         Dim obj As Method
 
-        Dim oldRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
+        Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         ' Events stay suppressed until the copy is accepted, so that accept does not write the
         ' copy into a version. The flag is put back also when the copy fails.
         DBDefinitionFile.NoRunChangedEvent = True
@@ -338,7 +338,7 @@ Public Class Method
             obj.SetDbVersion(Me.DBVersion)
             obj.AcceptChanges()
         Finally
-            DBDefinitionFile.NoRunChangedEvent = oldRunChangedEvent
+            DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
         End Try
 
         Return obj

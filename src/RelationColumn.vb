@@ -316,7 +316,7 @@ Public Class RelationColumn
     Public Function Clone() As Object Implements ICloneable.Clone
         Dim obj As RelationColumn
 
-        Dim oldRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
+        Dim oldNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
         DBDefinitionFile.NoRunChangedEvent = True
 
         Using ms As New IO.MemoryStream()
@@ -335,7 +335,7 @@ Public Class RelationColumn
         If Me.HasRelObject("Relation") Then obj.SetRelation(Me.Relation)
         obj.AcceptChanges()
 
-        DBDefinitionFile.NoRunChangedEvent = oldRunChangedEvent
+        DBDefinitionFile.NoRunChangedEvent = oldNoRunChangedEvent
 
         Return obj
     End Function
