@@ -298,8 +298,8 @@ Public Class DBVersion
                 _Items.AddRange(col.Search(searchText))
             Next
         Next
-        For Each by In Methods
-            _Items.AddRange(by.Search(searchText))
+        For Each mtd In Methods
+            _Items.AddRange(mtd.Search(searchText))
         Next
         Return New ReadOnlyCollection(Of SearchResult)(_Items)
     End Function
@@ -351,35 +351,35 @@ Public Class DBVersion
         ' those tables in all earlier versions.
         If excludeDeletedTables Then
             For Each _DBVersion In _Versions
-                For Each [_Table] In _DBVersion.Tables
-                    If [_Table].Deleted AndAlso _ExcludedTables.IndexOf([_Table]) < 0 Then
-                        _ExcludedTables.Add([_Table])
+                For Each _Table In _DBVersion.Tables
+                    If _Table.Deleted AndAlso _ExcludedTables.IndexOf(_Table) < 0 Then
+                        _ExcludedTables.Add(_Table)
                     End If
                 Next
             Next
         End If
 
         For Each _DBVersion In _Versions
-            For Each [_Table] In _DBVersion.Tables
-                If _ExcludedTables.IndexOf([_Table]) >= 0 Then
+            For Each _Table In _DBVersion.Tables
+                If _ExcludedTables.IndexOf(_Table) >= 0 Then
                     Continue For
                 End If
                 ' A table missing from the view is copied from the nearest earlier version
                 ' that has it. Older versions only add columns through MergeColumns.
-                Dim [Tbl] As Table = _View.Tables.ItemById([_Table].Id)
-                If [Tbl] Is Nothing Then [Tbl] = _View.Tables.CopyTableAndAdd([_Table])
-                [Tbl].MergeColumns([_Table])
+                Dim Tbl As Table = _View.Tables.ItemById(_Table.Id)
+                If Tbl Is Nothing Then Tbl = _View.Tables.CopyTableAndAdd(_Table)
+                Tbl.MergeColumns(_Table)
             Next
-            For Each _By In _DBVersion.Methods
+            For Each _Method In _DBVersion.Methods
                 ' Methods are matched by Id. This version's own method wins, then the newest
                 ' earlier version's.
-                If _View.Methods.ItemById(_By.Id) IsNot Nothing Then Continue For
-                _View.Methods.Add(_By)
+                If _View.Methods.ItemById(_Method.Id) IsNot Nothing Then Continue For
+                _View.Methods.Add(_Method)
             Next
         Next
 
         ' Commits the merged content so the view starts with no pending changes.
-        CType(_View, EditableObjectExtended).AcceptChanges()
+        _View.AcceptChanges()
 
         Call DBDefinitionFile.AddSorting(_View)
 
@@ -389,7 +389,8 @@ Public Class DBVersion
 
         _loadingView = False
         Return _View
-    End Function : Dim _loadingView As Boolean
+    End Function
+    Private _loadingView As Boolean
 
 #End Region
 
@@ -541,7 +542,7 @@ Public Class DBVersion
             _Version.SetDBDefinition(DBDefinitionFile)
 
             ' The copy starts with no pending changes.
-            CType(_Version, EditableObjectExtended).AcceptChanges()
+            _Version.AcceptChanges()
         Finally
             DBDefinitionFile.NoRunChangedEvent = _NoRunChangedEvent
         End Try
@@ -600,7 +601,7 @@ Public Class DBVersions
     ''' Linear scan that returns the first match.
     ''' </summary>
     Public Function Find(number As Integer) As DBVersion
-        For Each version In (Me)
+        For Each version In Me
             If version.Number = number Then Return version
         Next
         Return Nothing
@@ -620,7 +621,7 @@ Public Class DBVersions
     End Function
 
     Private Function Exists(version As DBVersion) As Boolean
-        For Each ver In (Me)
+        For Each ver In Me
             If ver = version Then Return True
         Next
         Return False
@@ -630,7 +631,7 @@ Public Class DBVersions
     ''' The caller's own index is excluded so it is not counted as its own duplicate.
     ''' </summary>
     Friend Function Exists(number As Integer, excludeIndex As Integer) As Boolean
-        For Each ver In (Me)
+        For Each ver In Me
             If ver.Number = number And ver.Index <> excludeIndex Then Return True
         Next
         Return False
@@ -646,7 +647,7 @@ Public Class DBVersions
     Friend Sub SetDBDefinition(dbDefinition As DBDefinitionFile)
         If (dbDefinition Is Nothing) Then Throw New ArgumentNullException(NameOf(dbDefinition))
         _DBDefinition = dbDefinition
-        For Each _Version In (Me)
+        For Each _Version In Me
             _Version.SetDBDefinition(_DBDefinition)
         Next
     End Sub
