@@ -588,11 +588,11 @@ Public Class DBDefinitionFile
     ''' <summary>
     ''' Lädt die Datei aus dem Stream
     ''' </summary>
-    ''' <param name="fileSteam">Enthält den Stream aus dem die Datei geöffnet werden soll</param>
+    ''' <param name="fileStream">Enthält den Stream aus dem die Datei geöffnet werden soll</param>
     ''' <exception cref="ArgumentNullException">Wenn kein Stream an die Methode übergeben wurde</exception>
-    Private Sub OpenXml(fileSteam As Stream)
+    Private Sub OpenXml(fileStream As Stream)
         ' Testen ob ein Stream Übergeben wurde
-        If fileSteam Is Nothing Then Throw New ArgumentNullException(NameOf(fileSteam))
+        If fileStream Is Nothing Then Throw New ArgumentNullException(NameOf(fileStream))
 
         Try
             ' Löschen von Sammlungen, um sicherzustellen, dass keine Einträge doppelt hinzugefügt werden
@@ -602,7 +602,7 @@ Public Class DBDefinitionFile
             If Me.Versions IsNot Nothing Then Me.Versions.Clear()
             If Me.Relations IsNot Nothing Then Me.Relations.Clear()
 
-            Using xReader As New XmlTextReader(fileSteam)
+            Using xReader As New XmlTextReader(fileStream)
                 ' With no resolver, external entities and DTD references are not fetched while
                 ' reading.
                 xReader.XmlResolver = Nothing
@@ -979,7 +979,7 @@ Public Class DBDefinitionFile
     ''' Path and Extension are XmlIgnore, so the copy's FileName is empty.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
-        Dim success As DBDefinitionFile
+        Dim clonedFile As DBDefinitionFile
         ' The shared flag is saved here and restored below, so cloning does not leave
         ' notifications switched on or off for other instances.
         Dim noRunBackup As Boolean = NoRunChangedEvent
@@ -995,14 +995,14 @@ Public Class DBDefinitionFile
             memStreamFile.Seek(0, SeekOrigin.Begin)
 
             Dim xReader As New XmlTextReader(memStreamFile)
-            success = CType(xml.Deserialize(xReader), DBDefinitionFile)
+            clonedFile = CType(xml.Deserialize(xReader), DBDefinitionFile)
             ' The copy starts without pending changes and is sorted by Id.
-            success.AcceptChanges()
-            success.AddSortingById()
+            clonedFile.AcceptChanges()
+            clonedFile.AddSortingById()
         End Using
 
         NoRunChangedEvent = noRunBackup
-        Return success
+        Return clonedFile
     End Function
 
 #End Region

@@ -99,13 +99,13 @@ Public Class Group
             ' Only tables of this group's version whose GroupId equals Id, sorted by Name.
             ' Returns Nothing without a version, and an empty Tables when the version has no
             ' tables.
-            Dim lng = From tbl As Table In DBVersion.Tables
+            Dim groupTables = From tbl As Table In DBVersion.Tables
                       Where tbl.GroupId = Id
                       Order By tbl.Name
                       Select tbl
 
             'Jetzt erst erzeugen. Wenn sie vertauscht werden, werden sie zwar auch vertauscht aber bei der nächsten abfrage waren
-            list = lng.ToList
+            list = groupTables.ToList
 
             'Immer neu erzeugen, da sie sonst verbunden sind
             Return New Tables(DBVersion, DBVersion.Tables, list)
@@ -370,15 +370,15 @@ Public Class Group
                 'Wichtig, nur bei "autoflush" und "false" ist der klonvorgang fehlerfrei
                 Dim writer As XmlWriter = XmlWriter.Create(ms, DBDefinitionFile.GetXmlWriterSettings())
 
-                Dim x As New XmlSerializer(GetType(Group))
+                Dim serializer As New XmlSerializer(GetType(Group))
                 ' Only members the XmlSerializer writes are copied. The XmlIgnore references such
                 ' as DBVersion are not copied and are reattached below.
-                x.Serialize(writer, Me)
+                serializer.Serialize(writer, Me)
                 ' Rewinds the stream; otherwise the reader would start at its end.
                 ms.Seek(0, SeekOrigin.Begin)
 
                 Dim reader As New System.Xml.XmlTextReader(ms)
-                group = CType(x.Deserialize(reader), Group)
+                group = CType(serializer.Deserialize(reader), Group)
             End Using
 
             ' The clone shares this group's definition file and version and is not copied from

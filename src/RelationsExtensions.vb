@@ -136,7 +136,7 @@ Public Module RelationsExtensions
         Dim id = 0
         Dim prevPkTableId = 0
         Dim prevFkTableId = 0
-        Dim CreateAllFieldNames = False
+        Dim isFirstOfTablePair = False
 
         For Each rel In relationsSorted
             id += 1
@@ -149,11 +149,11 @@ Public Module RelationsExtensions
                 prevFkTableId <> rel.FkTableId Then
                 prevPkTableId = rel.PkTableId
                 prevFkTableId = rel.FkTableId
-                CreateAllFieldNames = True
+                isFirstOfTablePair = True
             End If
 
             'Name
-            If CreateAllFieldNames = True Then
+            If isFirstOfTablePair = True Then
                 rel.Name = rel.GenerateRelationName("")
             Else
                 rel.Name = rel.GenerateRelationName(rel.GetFirstFkColName)
@@ -161,8 +161,8 @@ Public Module RelationsExtensions
 
             rel.AcceptChanges()
 
-            If CreateAllFieldNames = True Then
-                CreateAllFieldNames = False
+            If isFirstOfTablePair = True Then
+                isFirstOfTablePair = False
             End If
         Next
 

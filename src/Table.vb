@@ -358,12 +358,12 @@ Public Class Table
       'Sie wird in der nachfolgenden Prozedur erneut gesetzt.
       origTable = Nothing
 
-      Dim tmpDbVersion As DBVersion = Me.DBVersion.DBDefinitionFile.Versions(Me.Version)
-      If tmpDbVersion Is Nothing Then
+      Dim targetVersion As DBVersion = Me.DBVersion.DBDefinitionFile.Versions(Me.Version)
+      If targetVersion Is Nothing Then
          Throw New InvalidOperationException("Version """ & Me.Version.ToString(CultureInfo.CurrentCulture) & """ konnte nicht gefunden werden!")
       End If
 
-      ' Both flags are saved, set for the copy, and put back before tmpDbVersion.AcceptChanges,
+      ' Both flags are saved, set for the copy, and put back before targetVersion.AcceptChanges,
       ' so that call runs with the caller's settings.
       Dim hasNoRunChangedEvent As Boolean = DBDefinitionFile.NoRunChangedEvent
       DBDefinitionFile.NoRunChangedEvent = True
@@ -373,18 +373,18 @@ Public Class Table
 
       ' If the target version has no table with this Id, a table-only clone is added; otherwise
       ' only the writable properties are copied over.
-      Dim tmpTable As Table = tmpDbVersion.Tables.ItemById(Me.Id)
-      If tmpTable Is Nothing Then
-         tmpTable = DirectCast(Me.Clone(True), Table)
-         tmpDbVersion.Tables.Add(tmpTable)
+      Dim targetTable As Table = targetVersion.Tables.ItemById(Me.Id)
+      If targetTable Is Nothing Then
+         targetTable = DirectCast(Me.Clone(True), Table)
+         targetVersion.Tables.Add(targetTable)
       Else
-         tmpTable.SaveChanges(Me)
+         targetTable.SaveChanges(Me)
       End If
 
       DBVersions.DisableStrongVersionCheck = hasDisableStrongVersionCheck
       DBDefinitionFile.NoRunChangedEvent = hasNoRunChangedEvent
 
-      tmpDbVersion.AcceptChanges()
+      targetVersion.AcceptChanges()
    End Sub
 
    ''' <summary>

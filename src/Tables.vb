@@ -105,9 +105,9 @@ Public Class Tables
         ' Nothing and the empty string return Nothing. When several names match, only the
         ' first one in list order is returned.
         If name Is Nothing OrElse name.Length <= 0 Then Return Nothing
-        For Each Table As Table In Me
-            If Table.Name.Equals(name, System.StringComparison.OrdinalIgnoreCase) Then
-                Return Table
+        For Each tbl As Table In Me
+            If tbl.Name.Equals(name, System.StringComparison.OrdinalIgnoreCase) Then
+                Return tbl
             End If
         Next
         Return Nothing
@@ -194,8 +194,8 @@ Public Class Tables
         If String.IsNullOrWhiteSpace(name) Then Return False
         If Me.Count = 0 Then Return False
         ' Deleted tables count here, and the comparison is ordinal and ignores case.
-        Dim findElement = Me.Where(Function(itm) (String.Equals(itm.Name, name, StringComparison.OrdinalIgnoreCase))).Count()
-        Return findElement > 0
+        Dim matchCount = Me.Where(Function(itm) (String.Equals(itm.Name, name, StringComparison.OrdinalIgnoreCase))).Count()
+        Return matchCount > 0
     End Function
 
     ''' <summary>
@@ -206,8 +206,8 @@ Public Class Tables
         ' Ids of zero or less never match.
         If id <= 0 Then Return False
         If Me.Count = 0 Then Return False
-        Dim findElement = Me.Where(Function(itm) (itm.Id = id)).Count()
-        Return findElement > 0
+        Dim matchCount = Me.Where(Function(itm) (itm.Id = id)).Count()
+        Return matchCount > 0
     End Function
 
     ''' <summary>
