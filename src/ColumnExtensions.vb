@@ -110,7 +110,7 @@ Module ColumnExtensions
 			End If
 			Dim result As New System.Text.StringBuilder()
 
-			Dim resval As Object = CStr(Nothing)
+			Dim resval As Object = Nothing
 			' A literal that does not parse for the column type yields an empty string. Dates are
 			' quoted in invariant "yyyy-MM-dd HH:mm:ss", booleans become 1 or 0, numbers stay
 			' unquoted in invariant form and everything else is single-quoted, with each quote
@@ -161,13 +161,11 @@ Module ColumnExtensions
 				Return defVal
 			End If
 
-			Dim dType = column.DataType
-
 			' The fallback applies only to NOT NULL columns without a default. For example,
 			' DateTime gives '1900-01-01 00:00:00', quoted, while Guid returns an empty string at
 			' once.
 			If String.IsNullOrWhiteSpace(defVal) AndAlso Not column.AllowNull Then
-				Select Case dType
+				Select Case column.DataType
 					Case DataType.VarChar
 						defVal = ""
 					Case DataType.Int

@@ -30,7 +30,7 @@ Public Structure DataTypeInfo
 	''' Der effektive Datentyp wie er für die Datenbank Feld-Definition  verwendet wird.
 	''' </summary>
 	''' <remarks>
-	''' Siehe auch <see cref="DataType"R-Typen"/>
+	''' Siehe auch <see cref="DataType"/>
 	''' </remarks>
 	Public Property DataType As DataType
 
