@@ -955,9 +955,9 @@ Public Class Column
                     If clm Is Nothing Then
                         errTxt &= Format("ValidatingColumnNrNotExists", clmNrStr) & vbNewLine
                     Else
-                        If CInt(clmNrStr) = 0 And keySplitter.Length > 1 Then
+                        If clmNr = 0 And keySplitter.Length > 1 Then
                             errTxt &= MyBase.Get("ValidatingZeroColumnNotInCompositePrimaryKey") & vbNewLine
-                        ElseIf CInt(clmNrStr) <> 0 And keySplitter.Length = 1 Then
+                        ElseIf clmNr <> 0 And keySplitter.Length = 1 Then
                             errTxt &= MyBase.Get("ValidatingPrimaryKeyMustBeZero") & vbNewLine
                         End If
                         If Not validate Then

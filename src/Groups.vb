@@ -48,7 +48,7 @@ Public Class Groups
      Ixtelix.Core.SRCategory(GetType(ResMngr), "CategoryGeneral"), _
      Ixtelix.Core.SRDisplayName(GetType(DBDefinitionFile), "DisplayName"), _
      Ixtelix.Core.SRDescription(GetType(DBDefinitionFile), "Description")> _
-    Public ReadOnly Property [DBDefinitionFile]() As DBDefinitionFile
+    Public ReadOnly Property DBDefinitionFile() As DBDefinitionFile
         Get
             Return _dbDefinition
         End Get
@@ -58,7 +58,7 @@ Public Class Groups
      Ixtelix.Core.SRCategory(GetType(ResMngr), "CategoryGeneral"), _
      Ixtelix.Core.SRDisplayName(GetType(DBVersion), "DisplayName"), _
      Ixtelix.Core.SRDescription(GetType(DBVersion), "Description")> _
-    Public ReadOnly Property [DBVersion]() As DBVersion
+    Public ReadOnly Property DBVersion() As DBVersion
         Get
             ' On first read this falls back to the definition's LastVersionWithAllTables and
             ' caches the result. It is not looked up again afterwards.
